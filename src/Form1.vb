@@ -324,7 +324,7 @@ Public Class Form1
                         pom_Netto = CDbl(podRow.Item(21).ToString.Replace(".", ",")) + CDbl(podRow.Item(16).ToString.Replace(".", ",")) - CDbl(podRow.Item(19).ToString.Replace(".", ","))
                         Dim pom_Brutto As Double = podRow.Item(23).ToString.Replace(".", ",")
                         Dim pom_kwota_vat As Double = Math.Round(pom_Brutto - pom_Netto, 2, MidpointRounding.AwayFromZero)
-                        pom_Vat_Proc = Math.Round(100 - (pom_Netto * 100 / pom_Brutto), 2, MidpointRounding.AwayFromZero)
+                        pom_Vat_Proc = Math.Round((pom_Brutto - pom_Netto) * 100 / pom_Netto, 2, MidpointRounding.AwayFromZero)
                         ' Export 6 means a foreign country without an EU ISO code. In that case
                         ' the whole gross is booked as net with zero VAT.
                         If jK_Rejestry_Sprzedazy.Export = 6 Then
