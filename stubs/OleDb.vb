@@ -62,9 +62,9 @@ Namespace Global.System.Data.OleDb
             Dim Folder = Komenda.Polaczenie.Folder
             ' The column names of the file's section of schema.ini.
             Dim Nazwy As New Dictionary(Of Integer, String)
-            Dim Sekcja = ""
-            If File.Exists(Path.Combine(Folder, "schema.ini")) Then
-                For Each Linia In File.ReadAllLines(Path.Combine(Folder, "schema.ini"))
+            Dim Sekcja = "", Schemat = Path.Combine(Folder, "schema.ini")
+            If File.Exists(Schemat) Then
+                For Each Linia In File.ReadAllLines(Schemat)
                     If Linia.StartsWith("[") Then Sekcja = Linia.Trim("["c, "]"c, " "c)
                     Dim Kolumna = Regex.Match(Linia, "^Col(\d+)=(\S+)", RegexOptions.IgnoreCase)
                     If Kolumna.Success AndAlso String.Equals(Sekcja, Plik, StringComparison.OrdinalIgnoreCase) Then Nazwy(CInt(Kolumna.Groups(1).Value)) = Kolumna.Groups(2).Value
