@@ -180,18 +180,21 @@ Public Class Form1
             Dim pom_select_pe As String
             pom_select_pe = "SELECT " & IIf(_Czy_Wersja_Demo, " TOP  10 ", "") & " * FROM [" & OpenFileDialog1.SafeFileName & "]   "
             Dim myConnection As New System.Data.OleDb.OleDbConnection(schemaIniFile)
-            myConnection.Open()
-            Dim myDataAdapter As New System.Data.OleDb.OleDbCommand(pom_select_pe, myConnection)
-            Dim oda As New System.Data.OleDb.OleDbDataAdapter(myDataAdapter)
-            oda.Fill(_DataTable)
-            oda.Dispose()
-            myDataAdapter.Dispose()
-            myConnection.Close()
-            myConnection.Dispose()
             Try
-                System.IO.File.Delete(OpenFileDialog1.FileName.Replace(OpenFileDialog1.SafeFileName, "") & "schema.ini")
-            Catch ex As Exception
-                oo()
+                myConnection.Open()
+                Dim myDataAdapter As New System.Data.OleDb.OleDbCommand(pom_select_pe, myConnection)
+                Dim oda As New System.Data.OleDb.OleDbDataAdapter(myDataAdapter)
+                oda.Fill(_DataTable)
+                oda.Dispose()
+                myDataAdapter.Dispose()
+            Finally
+                myConnection.Close()
+                myConnection.Dispose()
+                Try
+                    System.IO.File.Delete(OpenFileDialog1.FileName.Replace(OpenFileDialog1.SafeFileName, "") & "schema.ini")
+                Catch ex As Exception
+                    oo()
+                End Try
             End Try
             ' Sorting is by text, since all columns are Text. An empty result makes
             ' CopyToDataTable throw, so the error box shows and saving stays disabled.
@@ -253,7 +256,7 @@ Public Class Form1
                             ' document's session only.
                             JK_OPT_Sesja = JK_OPT_Login.CreateSession
                             jK_Rejestry_Sprzedazy = JK_OPT_Sesja.CreateObject("CDN.RejestryVat").AddNew
-                            jK_Rejestry_Sprzedazy.Dokument = podRow.Item(1) & "".Trim
+                            jK_Rejestry_Sprzedazy.Dokument = (podRow.Item(1) & "").Trim
                             pom_Dokument_nr = jK_Rejestry_Sprzedazy.Dokument.Trim
                             jK_Rejestry_Sprzedazy.Typ = 2
                             jK_Rejestry_Sprzedazy.Rejestr = "SPRZEDAŻ"
