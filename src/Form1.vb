@@ -123,15 +123,15 @@ Public Class Form1
         Return rKontrahent_KNT
     End Function
     Private Sub Button_Wczytaj_Click(sender As Object, e As EventArgs) Handles Button_Wczytaj.Click
-        Wczytaj_XLS()
+        Wczytaj_CSV()
     End Sub
     Private Sub Button_Zapisz_Click(sender As Object, e As EventArgs) Handles Button_Zapisz.Click
         JK_Powiedz(True)
-        Zapisz_XLS()
+        Zapisz_Do_Optimy()
         JK_Powiedz(False)
     End Sub
     '#############################################################################################
-    Private Sub Zapisz_XLS()
+    Private Sub Zapisz_Do_Optimy()
         ' Import runs only after a successful login. The button is then disabled, so the same
         ' table cannot be imported twice without reloading the file.
         If JK_CDN_Logowanie_OPT("KB;KP", ComboBox_Bazy_Wielofirmowosc, New CDNBase.ApplicationClass, JK_OPT_Login, False, Nothing, False) = True Then
@@ -141,7 +141,7 @@ Public Class Form1
         JK_Progres_Ukryj(JK_Progres)
     End Sub
 
-    Private Sub Wczytaj_XLS()
+    Private Sub Wczytaj_CSV()
         '##########################################
         _DataTable = New DataTable
         Button_Zapisz.Enabled = False
@@ -154,7 +154,7 @@ Public Class Form1
 
         JK_Progres_Pokaz_Center_Form(Me, JK_Progres)
         Try
-            Dim schemaIniFile As String
+            Dim connectionString As String
             ' schema.ini is written next to the CSV and replaces any file of that name there. It
             ' makes the text driver read every column as text instead of guessing types. It is
             ' deleted after reading, and a failed delete is ignored.
@@ -176,17 +176,17 @@ Public Class Form1
 
             ' HDR=No makes the first line a data row, and CharacterSet=65001 reads the file as
             ' UTF-8. This requires the ACE OLE DB provider.
-            schemaIniFile = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & OpenFileDialog1.FileName.Replace(OpenFileDialog1.SafeFileName, "") & ";Extended Properties=" + Chr(34) + "Text;HDR=No;IMEX=1;CharacterSet=65001" + Chr(34)
+            connectionString = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & OpenFileDialog1.FileName.Replace(OpenFileDialog1.SafeFileName, "") & ";Extended Properties=" + Chr(34) + "Text;HDR=No;IMEX=1;CharacterSet=65001" + Chr(34)
             Dim pom_select_pe As String
             pom_select_pe = "SELECT " & IIf(_Czy_Wersja_Demo, " TOP  10 ", "") & " * FROM [" & OpenFileDialog1.SafeFileName & "]   "
-            Dim myConnection As New System.Data.OleDb.OleDbConnection(schemaIniFile)
+            Dim myConnection As New System.Data.OleDb.OleDbConnection(connectionString)
             Try
                 myConnection.Open()
-                Dim myDataAdapter As New System.Data.OleDb.OleDbCommand(pom_select_pe, myConnection)
-                Dim oda As New System.Data.OleDb.OleDbDataAdapter(myDataAdapter)
-                oda.Fill(_DataTable)
-                oda.Dispose()
+                Dim myCommand As New System.Data.OleDb.OleDbCommand(pom_select_pe, myConnection)
+                Dim myDataAdapter As New System.Data.OleDb.OleDbDataAdapter(myCommand)
+                myDataAdapter.Fill(_DataTable)
                 myDataAdapter.Dispose()
+                myCommand.Dispose()
             Finally
                 myConnection.Close()
                 myConnection.Dispose()
@@ -212,20 +212,20 @@ Public Class Form1
 
         If _DataTable.Rows.Count > 0 Then
             dodajopis("Liczba dokumentów do przeniesienia: " & _DataTable.Rows.Count & IIf(_Czy_Wersja_Demo, " - wersja DEMO przenosi max 10 dokumentów.", ""))
-            Dim tlam As Integer = 0
+            Dim pom_nr_wiersza As Integer = 0
             Dim pom_Dokument_nr As String = ""
             For Each RowProduktyp As System.Data.DataRow In _DataTable.Rows
                 Dim podRow As Data.DataRow = RowProduktyp
-                tlam += 1
+                pom_nr_wiersza += 1
                 ' The counter also counts skipped rows and extra lines of the same document. The
                 ' demo limit is therefore ten rows, not ten documents, and the query already reads
                 ' at most ten rows.
-                If _Czy_Wersja_Demo And tlam > 10 Then Exit For
+                If _Czy_Wersja_Demo And pom_nr_wiersza > 10 Then Exit For
                 ' Rows with an empty column 0 are skipped but still counted.
                 If IsDBNull(podRow.Item(0)) Then
                 Else
-                    dodajopis("(" & tlam & " z " & _DataTable.Rows.Count & ") Generuję zapisy vat dla kontrahenta: " & podRow.Item(3))
-                    TSL_Status.Text = "(" & tlam & " z " & _DataTable.Rows.Count & ") Generuję zapisy vat dla kontrahenta: " & vbCrLf & podRow.Item(3)
+                    dodajopis("(" & pom_nr_wiersza & " z " & _DataTable.Rows.Count & ") Generuję zapisy vat dla kontrahenta: " & podRow.Item(3))
+                    TSL_Status.Text = "(" & pom_nr_wiersza & " z " & _DataTable.Rows.Count & ") Generuję zapisy vat dla kontrahenta: " & vbCrLf & podRow.Item(3)
                     My.Application.DoEvents()
                     Try
                         ' Consecutive rows with the same document number in column 1 become
@@ -272,8 +272,8 @@ Public Class Form1
 
                             ' Every record is tied to the contractor with ID 1. The buyer's name
                             ' and address are then written onto the record itself.
-                            Dim KCN As CDNHeal.Kontrahent = (JK_OPT_Sesja.CreateObject("CDN.Kontrahenci").Item(" Knt_KntID = 1 "))
-                            jK_Rejestry_Sprzedazy.Podmiot = (KCN)
+                            Dim pom_kontrahent As CDNHeal.Kontrahent = (JK_OPT_Sesja.CreateObject("CDN.Kontrahenci").Item(" Knt_KntID = 1 "))
+                            jK_Rejestry_Sprzedazy.Podmiot = (pom_kontrahent)
                             ' The name is cut into three 50-character parts. A 120-character name
                             ' gives 50, 50 and 20, and anything past 150 characters is dropped.
                             jK_Rejestry_Sprzedazy.Nazwa1 = Mid((podRow.Item(3) & "").ToString, 1, 50)
