@@ -19,8 +19,8 @@ Public Class Form1
     End Sub
 
     Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
-        SS_Dolny.Visible() = True
-        SS_Gorny.Visible() = True
+        SS_Dolny.Visible = True
+        SS_Gorny.Visible = True
         TSL_Status.TextAlign = ContentAlignment.MiddleLeft
 
         _Czy_Wersja_Demo = _Czy_Wersja_Demo
@@ -36,8 +36,7 @@ Public Class Form1
         TSL_Status.Text = ""
     End Sub
     Overloads Function Dodaj_KNT(ByVal pom_tab_TraNag_row As DataRow) As CDNHeal.Kontrahent
-        Dim rKontrahent_KNT As CDNHeal.Kontrahent = New CDNHeal.KontrahentClass()
-        rKontrahent_KNT = Nothing
+        Dim rKontrahent_KNT As CDNHeal.Kontrahent = Nothing
         If JK_Bibliotekax_4.JK_Rejestry.Rejestr_Odczytaj("Używaj tylko kontrahenta !NIEOKREŚLONY! <Tak/Nie>", False).ToString.Trim.ToUpper = "TAK" Then
             '###############################################################
             Form_Status_Dodaj_Opis("#PUżyję kontrahenta: !NIEOKREŚLONY!", False, "", False, False)
@@ -214,8 +213,7 @@ Public Class Form1
             dodajopis("Liczba dokumentów do przeniesienia: " & _DataTable.Rows.Count & IIf(_Czy_Wersja_Demo, " - wersja DEMO przenosi max 10 dokumentów.", ""))
             Dim pom_nr_wiersza As Integer = 0
             Dim pom_Dokument_nr As String = ""
-            For Each RowProduktyp As System.Data.DataRow In _DataTable.Rows
-                Dim podRow As Data.DataRow = RowProduktyp
+            For Each podRow As System.Data.DataRow In _DataTable.Rows
                 pom_nr_wiersza += 1
                 ' The counter also counts skipped rows and extra lines of the same document. The
                 ' demo limit is therefore ten rows, not ten documents, and the query already reads
@@ -239,7 +237,7 @@ Public Class Form1
                                     ' An empty result means no duplicate. Otherwise the record is
                                     ' not saved, and its session is replaced when the next
                                     ' document starts.
-                                    Dim pom_duplikat_VAT_Algorytm_Wyniki = (jK_Rejestry_Sprzedazy.SprawdzDuplikatVATEx(0))
+                                    Dim pom_duplikat_VAT_Algorytm_Wyniki = jK_Rejestry_Sprzedazy.SprawdzDuplikatVATEx(0)
                                     If pom_duplikat_VAT_Algorytm_Wyniki = "" Then
                                         JK_OPT_Sesja.Save() 'zapisz VAT
                                         JK_Bibliotekax_4.JK_Reduktor_Pamieci.JK_Redukuj_Pamiec()
@@ -272,8 +270,8 @@ Public Class Form1
 
                             ' Every record is tied to the contractor with ID 1. The buyer's name
                             ' and address are then written onto the record itself.
-                            Dim pom_kontrahent As CDNHeal.Kontrahent = (JK_OPT_Sesja.CreateObject("CDN.Kontrahenci").Item(" Knt_KntID = 1 "))
-                            jK_Rejestry_Sprzedazy.Podmiot = (pom_kontrahent)
+                            Dim pom_kontrahent As CDNHeal.Kontrahent = JK_OPT_Sesja.CreateObject("CDN.Kontrahenci").Item(" Knt_KntID = 1 ")
+                            jK_Rejestry_Sprzedazy.Podmiot = pom_kontrahent
                             ' The name is cut into three 50-character parts. A 120-character name
                             ' gives 50, 50 and 20, and anything past 150 characters is dropped.
                             jK_Rejestry_Sprzedazy.Nazwa1 = Mid((podRow.Item(3) & "").ToString, 1, 50)
@@ -285,7 +283,7 @@ Public Class Form1
                             jK_Rejestry_Sprzedazy.PodAdres.Miasto = (podRow.Item(11) & "").ToString
                             jK_Rejestry_Sprzedazy.PodAdres.Kraj = (podRow.Item(14) & "").ToString
                             jK_Rejestry_Sprzedazy.KntNumerNIP.NIPKraj = JK_Bibliotekax_4.JK_NIP.JK_Oddaj_Kraj_UE_ISO(jK_Rejestry_Sprzedazy.PodAdres.Kraj)
-                            Dim pom_waluta As CDNHeal.Waluta = (JK_OPT_Sesja.CreateObject("CDN.Waluty").Item("WNa_Symbol='EUR'"))
+                            Dim pom_waluta As CDNHeal.Waluta = JK_OPT_Sesja.CreateObject("CDN.Waluty").Item("WNa_Symbol='EUR'")
                             jK_Rejestry_Sprzedazy.Waluta = pom_waluta
                             jK_Rejestry_Sprzedazy.WalutaDoVAT = pom_waluta
                             Dim rCDN_ISO_Kraj = ""
@@ -341,24 +339,24 @@ Public Class Form1
                         ' accepted with or without a trailing dot.
                         Select Case podRow.Item(12).ToString.ToUpper.Replace("%", "")
                             Case "ZW.", "ZW" '0%
-                                VATElement_M.Flaga = (1)
-                                VATElement_M.Stawka = (0)
+                                VATElement_M.Flaga = 1
+                                VATElement_M.Stawka = 0
                             Case "NP.", "NP"
-                                VATElement_M.Flaga = (4)
-                                VATElement_M.Stawka = (0)
+                                VATElement_M.Flaga = 4
+                                VATElement_M.Stawka = 0
                             Case Else
                                 If jK_Rejestry_Sprzedazy.Export = 10 Then
                                 Else
-                                    VATElement_M.Flaga = (2)
-                                    VATElement_M.Stawka = (pom_Vat_Proc)
+                                    VATElement_M.Flaga = 2
+                                    VATElement_M.Stawka = pom_Vat_Proc
                                 End If
                         End Select
                         ' OSS records (Export 10) receive only the gross amount, and the Case Else
                         ' branch above sets no flag or rate for them.
                         If jK_Rejestry_Sprzedazy.Export = 10 Then
-                            VATElement_M.Brutto = (pom_Brutto)
+                            VATElement_M.Brutto = pom_Brutto
                         Else
-                            VATElement_M.Netto = (pom_Netto)
+                            VATElement_M.Netto = pom_Netto
                             VATElement_M.VAT = pom_kwota_vat
                         End If
 
@@ -375,7 +373,7 @@ Public Class Form1
 
             If pom_Dokument_nr.Trim <> "" Then 'zapisz VAT
                 Try
-                    Dim pom_duplikat_VAT_Algorytm_Wyniki = (jK_Rejestry_Sprzedazy.SprawdzDuplikatVATEx(0))
+                    Dim pom_duplikat_VAT_Algorytm_Wyniki = jK_Rejestry_Sprzedazy.SprawdzDuplikatVATEx(0)
                     If pom_duplikat_VAT_Algorytm_Wyniki = "" Then
                         JK_OPT_Sesja.Save() 'zapisz VAT
                         JK_Bibliotekax_4.JK_Reduktor_Pamieci.JK_Redukuj_Pamiec()
