@@ -35,7 +35,7 @@ Public Class Form1
         TSL_Status.Visible = True
         TSL_Status.Text = ""
     End Sub
-    Overloads Function Dodaj_KNT(ByVal pom_tab_TraNag_row As DataRow) As CDNHeal.Kontrahent
+    Function Dodaj_KNT(ByVal pom_tab_TraNag_row As DataRow) As CDNHeal.Kontrahent
         Dim rKontrahent_KNT As CDNHeal.Kontrahent = Nothing
         If JK_Bibliotekax_4.JK_Rejestry.Rejestr_Odczytaj("Używaj tylko kontrahenta !NIEOKREŚLONY! <Tak/Nie>", False).ToString.Trim.ToUpper = "TAK" Then
             '###############################################################
